@@ -1,0 +1,3 @@
+Public Interface IAFUVersion
+    Property Version() As System.Version
+End Interface

@@ -1,0 +1,170 @@
+Imports System.IO
+
+
+Public Class Loader
+    Public Enum StatusCode
+        Success
+        File_Not_Found
+        File_Invalid
+        File_Incompatible
+        Data_Corrupt
+        File_Failed_CRC
+        Missing_Files
+        InvalidSignature
+    End Enum
+
+    Private mVerbose As Boolean = False
+
+    ' Main structure holding the AFU file
+    Private mAFUFile As AFUFileStructure
+
+    Public Shared Function AssemblyVersion() As Version
+        Return System.Reflection.Assembly.GetExecutingAssembly.GetName.Version
+    End Function
+
+    ' ===== Constructors ===== '
+    Public Sub New()
+    End Sub
+    ' ===== End Constructors ===== '
+
+    ' ===== Accessor for Verbose property ===== '
+    Public Property Verbose() As Boolean
+        Get
+            Return mVerbose
+        End Get
+        Set(ByVal value As Boolean)
+            mVerbose = value
+        End Set
+    End Property
+    ' ===== End Accessor for Verbose property ===== '
+
+    ' ====== Public Accessors ===== '
+    Public ReadOnly Property Package() As Package
+        Get
+            Return mAFUFile.AFUPackage
+        End Get
+    End Property
+    Public ReadOnly Property AFUFileVersion() As Version
+        Get
+            Return mAFUFile.Version
+        End Get
+    End Property
+    Public ReadOnly Property PublicKey() As String
+        Get
+            Return mAFUFile.PublicKey
+        End Get
+    End Property
+    ' ====== End Public Accessors ===== '
+
+    Public Function ReadUpdateFile(ByVal filename As String) As StatusCode
+        Dim ms As MemoryStream
+        Dim status As StatusCode = StatusCode.Success
+        Dim Compatible As Boolean
+
+        If File.Exists(filename) = False Then Return StatusCode.File_Not_Found
+
+        ms = ReadCompressedAFUFile(filename)
+        status = CheckAFUVersion(ms, mAFUFile, Compatible) 'get the AFUFile as a version-independent mAFUFile
+
+        If status <> StatusCode.Success Then
+            Return status
+        End If
+
+        If Compatible Then
+            ' Check the signature of the package
+            Dim SignatureValid As Boolean = False
+
+            ' Perform signature verification.
+            ms = New MemoryStream()
+            Dim deserialiser As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+            deserialiser.Serialize(ms, mAFUFile.AFUPackage)
+
+            Dim Validator As New DSASigning(mAFUFile.PublicKey)
+            SignatureValid = Validator.VerifyMessage(ms.ToArray(), mAFUFile.Signature)
+
+            If (Verbose) Then Console.WriteLine("Buffer Signature: {0}", IIf(SignatureValid = True, "Valid", "Invalid!"))
+
+            If SignatureValid Then
+                Return StatusCode.Success
+            Else
+                Return StatusCode.InvalidSignature
+            End If
+        Else
+            Return StatusCode.File_Incompatible
+        End If
+
+
+    End Function
+
+    Private Function CheckAFUVersion(ByVal ms As System.IO.MemoryStream, ByRef AFUFile As AFUFileStructure, ByRef Compatible As Boolean) As StatusCode
+
+        Dim AFUVersionObject As Object = Nothing
+        Dim AFUVersion As IAFUVersion = Nothing
+        ' first, try to load an IAFUVersion, to see what the version is.
+        Dim status As StatusCode = DeserialiseAFUFile(ms, AFUVersionObject)
+        If status = StatusCode.Success Then
+            Try
+                AFUVersion = DirectCast(AFUVersionObject, IAFUVersion)
+            Catch ex As Exception
+                Return StatusCode.File_Invalid
+            End Try
+
+            Compatible = False
+            If (Not AFUVersion Is Nothing) AndAlso (AFUVersion.Version.CompareTo(AssemblyVersion()) = 0) Then
+                ' version is compatible.  Continue to deserialise the AFU file format.
+                Compatible = True
+            End If
+
+            ' Version might not be compatible. We'll try loading it anyway.
+            Try
+                AFUFile = DirectCast(AFUVersionObject, AFUFileStructure)
+            Catch ex As Exception
+                Return StatusCode.File_Invalid
+            End Try
+        End If
+        Return status
+    End Function
+
+    Private Function DeserialiseAFUFile(ByVal ms As System.IO.MemoryStream, ByRef AFUFile As Object) As StatusCode
+        Try
+            Dim deserialiser As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+            AFUFile = deserialiser.Deserialize(ms)
+
+        Catch ex As Exception
+            Return StatusCode.File_Invalid
+        End Try
+
+        Return StatusCode.Success
+    End Function
+
+    Private Function ReadCompressedAFUFile(ByVal filename As String) As MemoryStream
+        Dim FS As New FileStream(filename, FileMode.Open, FileAccess.Read, FileShare.None)
+
+        Dim DS As New Compression.GZipStream(FS, Compression.CompressionMode.Decompress)
+
+        ' Read all bytes
+        Dim buff(&HFFF) As Byte
+        Dim bytes As Integer
+        Dim MS As New MemoryStream
+
+
+        Do
+            Try
+                bytes = DS.Read(buff, 0, &H1000)
+            Catch ex As System.IO.InvalidDataException
+                'data is not compressed- this is bad
+                Return Nothing
+            End Try
+            If bytes = 0 Then Exit Do
+
+            MS.Write(buff, 0, bytes)
+        Loop
+        MS.Flush()
+        DS.Close()
+        FS.Close()
+
+        MS.Position = 0
+        Return MS
+    End Function
+
+End Class
