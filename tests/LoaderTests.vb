@@ -1,0 +1,42 @@
+Public Class LoaderTests
+    Inherits TempFolderTest
+
+    ' Writes an update file as a signing tool would: the package's BinaryFormatter bytes signed, the structure gzip-compressed.
+    Private Function WriteUpdateFile(ByVal name As String, ByVal version As Version, Optional ByVal changeAfterSigning As Boolean = False) As String
+        Dim pkg As New Package("SEL-1", "2.1")
+        pkg.AddCodeFile(WriteBytes("app.bin", Counting(3000)))
+        Dim signer As New DSASigning()
+        Dim packageBytes As New MemoryStream
+        Call New BinaryFormatter().Serialize(packageBytes, pkg)
+        Dim afu As New AFUFileStructure With {.PublicKey = signer.PublicKeyXML, .Signature = signer.SignMessage(packageBytes.ToArray()), .AFUPackage = pkg, .Version = version}
+        If changeAfterSigning Then pkg.AddCodeFile(WriteBytes("extra.bin", Counting(10)))
+        Return WriteCompressed(name, afu)
+    End Function
+
+    Private Function WriteCompressed(ByVal name As String, ByVal content As Object) As String
+        Dim filePath As String = Path.Combine(Folder, name)
+        Using gz As New GZipStream(File.Create(filePath), CompressionMode.Compress)
+            Call New BinaryFormatter().Serialize(gz, content)
+        End Using
+        Return filePath
+    End Function
+
+    <Fact>
+    Public Sub ReadsSignedUpdateFile()
+        Dim reader As New Loader
+        Assert.Equal(Loader.StatusCode.Success, reader.ReadUpdateFile(WriteUpdateFile("good.afu", Loader.AssemblyVersion())))
+        Assert.Equal("SEL-1", reader.Package.Model)
+        Assert.Equal(3000, reader.Package.CodeFiles.Values.Single().Length)
+        Assert.Equal(Loader.AssemblyVersion(), reader.AFUFileVersion)
+        Assert.Contains("<DSAKeyValue>", reader.PublicKey)
+    End Sub
+
+    <Fact>
+    Public Sub ReportsBadUpdateFiles()
+        Dim reader As New Loader
+        Assert.Equal(Loader.StatusCode.File_Not_Found, reader.ReadUpdateFile(Path.Combine(Folder, "none.afu")))
+        Assert.Equal(Loader.StatusCode.File_Invalid, reader.ReadUpdateFile(WriteCompressed("other.afu", "not an update")))
+        Assert.Equal(Loader.StatusCode.File_Incompatible, reader.ReadUpdateFile(WriteUpdateFile("old.afu", New Version(0, 9))))
+        Assert.Equal(Loader.StatusCode.InvalidSignature, reader.ReadUpdateFile(WriteUpdateFile("changed.afu", Loader.AssemblyVersion(), True)))
+    End Sub
+End Class
