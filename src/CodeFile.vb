@@ -72,7 +72,7 @@ Public Class CodeFile
 
 
     Public Sub ToFile(ByVal filename As String)
-        Dim fs As New FileStream(filename, FileMode.Open, FileAccess.Write, FileShare.None)
+        Dim fs As New FileStream(filename, FileMode.Create, FileAccess.Write, FileShare.None)
         fs.Write(ToByteArray, 0, ToByteArray.Length)
         fs.Close()
     End Sub

@@ -21,4 +21,15 @@ Public Class PackageTests
         Assert.Equal(&H96D87DUI, code.CRC)
         Assert.Throws(Of FileNotFoundException)(Function() New CodeFile(Path.Combine(Folder, "none.bin")))
     End Sub
+
+    <Fact>
+    Public Sub WritesCodeFile()
+        Dim code As New CodeFile(WriteBytes("code.bin", Counting(3000)))
+        Dim target As String = Path.Combine(Folder, "new.bin")
+        code.ToFile(target)
+        Assert.Equal(Counting(3000), File.ReadAllBytes(target))
+        Dim shorter As New CodeFile(WriteBytes("short.bin", Counting(2)))
+        shorter.ToFile(target)
+        Assert.Equal(Counting(2), File.ReadAllBytes(target))
+    End Sub
 End Class
