@@ -151,8 +151,9 @@ Public Class Loader
         Do
             Try
                 bytes = DS.Read(buff, 0, &H1000)
-            Catch ex As System.IO.InvalidDataException
+            Catch ex As System.IO.IOException
                 'data is not compressed- this is bad
+                FS.Close()
                 Return Nothing
             End Try
             If bytes = 0 Then Exit Do

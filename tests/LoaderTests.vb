@@ -36,6 +36,9 @@ Public Class LoaderTests
         Dim reader As New Loader
         Assert.Equal(Loader.StatusCode.File_Not_Found, reader.ReadUpdateFile(Path.Combine(Folder, "none.afu")))
         Assert.Equal(Loader.StatusCode.File_Invalid, reader.ReadUpdateFile(WriteCompressed("other.afu", "not an update")))
+        Dim plain As String = WriteBytes("plain.afu", Counting(3000))
+        Assert.Equal(Loader.StatusCode.File_Invalid, reader.ReadUpdateFile(plain))
+        Assert.Equal(3000, File.ReadAllBytes(plain).Length)
         Assert.Equal(Loader.StatusCode.File_Incompatible, reader.ReadUpdateFile(WriteUpdateFile("old.afu", New Version(0, 9))))
         Assert.Equal(Loader.StatusCode.InvalidSignature, reader.ReadUpdateFile(WriteUpdateFile("changed.afu", Loader.AssemblyVersion(), True)))
     End Sub
