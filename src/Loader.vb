@@ -127,7 +127,7 @@ Public Class Loader
 
     Private Function DeserialiseAFUFile(ByVal ms As System.IO.MemoryStream, ByRef AFUFile As Object) As StatusCode
         Try
-            Dim deserialiser As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+            Dim deserialiser As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter With {.Binder = New AFUFileBinder}
             AFUFile = deserialiser.Deserialize(ms)
 
         Catch ex As Exception
@@ -167,5 +167,20 @@ Public Class Loader
         MS.Position = 0
         Return MS
     End Function
+
+    ' Lets the BinaryFormatter build only what an update file holds, as it runs before the signature can be checked:
+    ' this library's own types and the framework types that a Package's code file dictionary is made of.
+    Private Class AFUFileBinder
+        Inherits System.Runtime.Serialization.SerializationBinder
+
+        Private Shared ReadOnly FrameworkTypes As Type() = {GetType(Version), GetType(Dictionary(Of String, CodeFile)), GetType(KeyValuePair(Of String, CodeFile)),
+            StringComparer.CurrentCultureIgnoreCase.GetType(), GetType(Globalization.CompareInfo), GetType(Globalization.CompareOptions), GetType(Globalization.SortVersion), GetType(Guid)}
+
+        Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+            Dim found As Type = Type.GetType(typeName & ", " & assemblyName)
+            If found IsNot Nothing AndAlso (found.Assembly Is GetType(Loader).Assembly OrElse FrameworkTypes.Contains(found)) Then Return found
+            Throw New System.Runtime.Serialization.SerializationException(String.Format("An update file can not hold a {0}.", typeName))
+        End Function
+    End Class
 
 End Class

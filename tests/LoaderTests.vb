@@ -39,7 +39,20 @@ Public Class LoaderTests
         Dim plain As String = WriteBytes("plain.afu", Counting(3000))
         Assert.Equal(Loader.StatusCode.File_Invalid, reader.ReadUpdateFile(plain))
         Assert.Equal(3000, File.ReadAllBytes(plain).Length)
+        Assert.Equal(Loader.StatusCode.File_Invalid, reader.ReadUpdateFile(WriteCompressed("foreign.afu", New ForeignObject)))
+        Assert.False(ForeignObject.Built)
         Assert.Equal(Loader.StatusCode.File_Incompatible, reader.ReadUpdateFile(WriteUpdateFile("old.afu", New Version(0, 9))))
         Assert.Equal(Loader.StatusCode.InvalidSignature, reader.ReadUpdateFile(WriteUpdateFile("changed.afu", Loader.AssemblyVersion(), True)))
     End Sub
+
+    ' A serialisable type that no update file holds; it notes when it is deserialised.
+    <Serializable>
+    Private Class ForeignObject
+        Public Shared Built As Boolean
+
+        <Runtime.Serialization.OnDeserialized>
+        Private Sub OnDeserialized(ByVal context As Runtime.Serialization.StreamingContext)
+            Built = True
+        End Sub
+    End Class
 End Class
