@@ -22,7 +22,7 @@ Module Example
             formatter.Serialize(gz, afu)
         End Using
 
-        Dim reader As New Loader With {.Verbose = True}
+        Dim reader As New Loader(signer.PublicKeyXML) With {.Verbose = True}
         Dim status As Loader.StatusCode = reader.ReadUpdateFile(args(0))
         Console.WriteLine("Status: {0}", status)
         If status <> Loader.StatusCode.Success Then Return 1

@@ -18,12 +18,18 @@ Public Class Loader
     ' Main structure holding the AFU file
     Private mAFUFile As AFUFileStructure
 
+    ' The signer's public key (DSA XML) that the caller trusts; a package is verified with it, not with the key in the file
+    Private mTrustedPublicKey As String
+
     Public Shared Function AssemblyVersion() As Version
         Return System.Reflection.Assembly.GetExecutingAssembly.GetName.Version
     End Function
 
     ' ===== Constructors ===== '
     Public Sub New()
+    End Sub
+    Public Sub New(ByVal TrustedPublicKey As String)
+        mTrustedPublicKey = TrustedPublicKey
     End Sub
     ' ===== End Constructors ===== '
 
@@ -79,7 +85,8 @@ Public Class Loader
             Dim deserialiser As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
             deserialiser.Serialize(ms, mAFUFile.AFUPackage)
 
-            Dim Validator As New DSASigning(mAFUFile.PublicKey)
+            If mTrustedPublicKey Is Nothing Then Return StatusCode.InvalidSignature
+            Dim Validator As New DSASigning(mTrustedPublicKey)
             SignatureValid = Validator.VerifyMessage(ms.ToArray(), mAFUFile.Signature)
 
             If (Verbose) Then Console.WriteLine("Buffer Signature: {0}", IIf(SignatureValid = True, "Valid", "Invalid!"))
