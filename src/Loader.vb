@@ -158,9 +158,9 @@ Public Class Loader
         Do
             Try
                 bytes = DS.Read(buff, 0, &H1000)
-            Catch ex As System.IO.IOException
-                'data is not compressed- this is bad
-                FS.Close()
+            Catch ex As Exception When TypeOf ex Is System.IO.InvalidDataException OrElse TypeOf ex Is System.IO.IOException
+                'data is not compressed (Mono says so with an IOException), or can't be read - this is bad
+                DS.Close()
                 Return Nothing
             End Try
             If bytes = 0 Then Exit Do
