@@ -43,20 +43,23 @@ Public Class IntelHexFileDecoder
 
         mValid = True
         mBadRecordLine = 0
-        Do
-            line = fs.ReadLine()
-            ihr = New IntelHexRecord(line)
-            If ihr.Valid Then
-                mRecords.Add(ihr)
-            Else
-                mBadRecordLine = mRecords.Count
-                mValid = False
-                Exit Do
-            End If
+        Try
+            Do
+                line = fs.ReadLine()
+                ihr = New IntelHexRecord(line)
+                If ihr.Valid Then
+                    mRecords.Add(ihr)
+                Else
+                    mBadRecordLine = mRecords.Count
+                    mValid = False
+                    Exit Do
+                End If
 
-            If (fs.EndOfStream) Then Exit Do
-        Loop
-        fs.Close()
+                If (fs.EndOfStream) Then Exit Do
+            Loop
+        Finally
+            fs.Close()
+        End Try
         fs = Nothing
 
         Return True

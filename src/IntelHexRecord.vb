@@ -25,12 +25,16 @@ Public Class IntelHexRecord
 
         If _HexText IsNot Nothing AndAlso _HexText.Length > 0 AndAlso _HexText(0) = ":" Then
             ' Start stripping out the record information
-            _Length = StripLength()
-            _Offset = StripOffset()
-            _Type = StripType()
-            _Content = StripContent(_Checksum)
+            Try
+                _Length = StripLength()
+                _Offset = StripOffset()
+                _Type = StripType()
+                _Content = StripContent(_Checksum)
 
-            _Valid = CheckRecord()
+                _Valid = CheckRecord()
+            Catch ex As Exception When TypeOf ex Is ArgumentOutOfRangeException OrElse TypeOf ex Is FormatException
+                _Valid = False ' a line cut short of its length, or with a character that is no hex digit
+            End Try
         Else
             _Valid = False
         End If
