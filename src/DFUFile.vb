@@ -54,9 +54,11 @@ Public Class DFUFile
         Dim fs As FileStream = File.Open(mfilename, FileMode.Open, FileAccess.Read, FileShare.Read)
         Dim br As New BinaryReader(fs)
 
-        Load(br)
-
-        fs.Close()
+        Try
+            Load(br)
+        Finally
+            fs.Close()
+        End Try
     End Sub
 
     Private Sub Load(ByVal br As BinaryReader)
@@ -89,11 +91,13 @@ Public Class DFUFile
         mHeader.desc = New Char(63) {}
 
         pheader_buff = Marshal.AllocHGlobal(&H64)
-        Marshal.Copy(header_buff, 0, pheader_buff, &H64)
+        Try
+            Marshal.Copy(header_buff, 0, pheader_buff, &H64)
 
-        mHeader = CType(Marshal.PtrToStructure(pheader_buff, GetType(fileHeader)), fileHeader)
-
-        Marshal.FreeHGlobal(pheader_buff)
+            mHeader = CType(Marshal.PtrToStructure(pheader_buff, GetType(fileHeader)), fileHeader)
+        Finally
+            Marshal.FreeHGlobal(pheader_buff)
+        End Try
     End Sub
 
 #Region "Structure Definitions"
