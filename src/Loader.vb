@@ -82,8 +82,8 @@ Public Class Loader
 
             ' Perform signature verification.
             ms = New MemoryStream()
-            Dim deserialiser As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
-            deserialiser.Serialize(ms, mAFUFile.AFUPackage)
+            Dim serialiser As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+            serialiser.Serialize(ms, mAFUFile.AFUPackage)
 
             If mTrustedPublicKey Is Nothing Then Return StatusCode.InvalidSignature
             Dim Validator As New DSASigning(mTrustedPublicKey)
