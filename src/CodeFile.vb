@@ -65,7 +65,7 @@ Public Class CodeFile
         mBytes = File.ReadAllBytes(filename)
 
         'Calculate CRC
-        Dim aCrc As New CRC(RendalorFileCRCSize, CUInt(RendalorFileCRCPoly))
+        Dim aCrc As New CRC(RendalorFileCRCSize, RendalorFileCRCPoly)
         mCRC = aCrc.GenerateCRC(mBytes, RendalorFileCRCSeed)
         mCRCFailed = False
     End Sub

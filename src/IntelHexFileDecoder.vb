@@ -27,7 +27,6 @@ Public Class IntelHexFileDecoder
     Public Function LoadFile(ByVal byteArray() As Byte) As Boolean
         Dim fs As StreamReader
         Dim ByteStream As MemoryStream
-        Dim loaded As Boolean = False
 
         If mRecords IsNot Nothing Then mRecords.Clear()
 
@@ -60,7 +59,6 @@ Public Class IntelHexFileDecoder
         Finally
             fs.Close()
         End Try
-        fs = Nothing
 
         Return True
     End Function

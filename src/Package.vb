@@ -71,7 +71,7 @@ Public Class Package
         mModel = Model
         mVersion = Version
         mCreationDate = DateTime.Now
-        mUserName = System.Security.Principal.WindowsIdentity.GetCurrent.Name.ToString
+        mUserName = System.Security.Principal.WindowsIdentity.GetCurrent.Name
         mComputerName = System.Net.Dns.GetHostName()
         mCodeFiles = New Dictionary(Of String, CodeFile)(System.StringComparer.CurrentCultureIgnoreCase)
     End Sub
