@@ -83,16 +83,16 @@ Public Class DFUFile
 
     Private Sub LoadHeader(ByVal br As BinaryReader)
         br.BaseStream.Position = 0
-        Dim header_buff() As Byte = br.ReadBytes(100)
+        Dim header_buff() As Byte = br.ReadBytes(HeaderVersionLengths.Version1)
         Dim pheader_buff As IntPtr
 
         mHeader = New fileHeader()
         mHeader.id = New Char(7) {}
         mHeader.desc = New Char(63) {}
 
-        pheader_buff = Marshal.AllocHGlobal(&H64)
+        pheader_buff = Marshal.AllocHGlobal(HeaderVersionLengths.Version1)
         Try
-            Marshal.Copy(header_buff, 0, pheader_buff, &H64)
+            Marshal.Copy(header_buff, 0, pheader_buff, HeaderVersionLengths.Version1)
 
             mHeader = CType(Marshal.PtrToStructure(pheader_buff, GetType(fileHeader)), fileHeader)
         Finally
